@@ -447,6 +447,12 @@ Public Class dgTranslator_Plugin
             Next
 
         Catch ex As Exception
+            ' A failure before the sample loop still reports one sample.
+            If LastPrecision < 0 Then
+                LastPrecision = 0
+                ReDim Preserve SampleArray(0)
+                SampleArray(0) = New Dcs_DataPullSession_ChildInfo
+            End If
             SampleArray(LastPrecision).TranslationEndDateTime = Date.Now
             SampleArray(LastPrecision).LoadEndDateTime = Date.Now
             ' -9 marks a file that could not be read or translated.
@@ -481,9 +487,11 @@ Public Class dgTranslator_Plugin
                         End If
                     Next
                 Catch ex As Microsoft.VisualBasic.FileIO.MalformedLineException
+                    Return False
                 End Try
             End While
         End Using
+        Return True
     End Function
 
 
