@@ -130,10 +130,11 @@ Public Class dgTranslator_Plugin
                             End If
 
                             ' With no Actual column, the sample columns start right after Out
-                            ' and end at the first blank header cell. Each name becomes one
-                            ' sample.
+                            ' (or after the last named column when there is no Out) and end at
+                            ' the first blank header cell. Each name becomes one sample.
                             If idx_col_meas_actl < 0 Then
                                 isMultiSamples = True
+                                If idx_col_out < 0 Then idx_col_out = {idx_col_meas, idx_col_axis, idx_col_valtype, idx_col_nominal, idx_col_ldl, idx_col_udl, idx_col_devn, idx_col_check}.Max
 
                                 For i = idx_col_out + 1 To strArr.GetUpperBound(0)
                                     If strArr(i).Trim = "" Then Exit For
@@ -404,7 +405,7 @@ Public Class dgTranslator_Plugin
                                            LogFile, OriginalFileName,
                                            ConnString, SingleOutputFile)
 
-                    If returnVal <= 0 And Not defHeader.IsNominal Then 'includes Nominals
+                    If returnVal <= 0 And defHeader.IsNominal = 0 Then 'excludes Nominals
                         SampleArray(LastPrecision).ReportSentMessage = " SampleID: [" & parseSampleID & "] -Data not inserted to database. Possible duplicate file."
                         SampleArray(LastPrecision).Status = returnVal
                     Else
@@ -498,9 +499,9 @@ Public Class dgTranslator_Plugin
     Private Function _cdbl(str As String, defval As Double) As Double
         Dim dbl As Double = defval
         ' Blank or whitespace input returns defval. Otherwise the trimmed text goes through
-        ' Double.TryParse with the current culture.
+        ' Double.TryParse with the current culture, and text that does not parse returns defval.
         If str.Trim = "" Then Return dbl
-        Double.TryParse(str.Trim, dbl)
+        If Not Double.TryParse(str.Trim, dbl) Then dbl = defval
         Return dbl
     End Function
 

@@ -62,13 +62,18 @@ Public Class TranslatorTests
     End Sub
 
     <Fact>
-    Public Sub MultiSampleFileStoresEachSampleWithBlankAsNull()
+    Public Sub MultiSampleFileStoresEachSampleWithBlankOrTextAsNull()
         Dim samples = Translate("multi.csv", multiRows)
 
         Assert.Equal({"S1", "S2"}, samples.Select(Function(s) s.S_SequenceNumber))
         Assert.All(samples, Sub(s) Assert.Equal(1, s.Status))
         Assert.Equal({"Actual,S1,P1,X,10,10.1,9.5,10.5,10,20,0", "Actual,S1,P1,Y,20,19.9,19.5,20.5,10,20,0",
                       "Actual,S2,P1,X,10,99999999,9.5,10.5,10,20,0", "Actual,S2,P1,Y,20,20.2,19.5,20.5,10,20,0"}, Stored())
+
+        ' With no Out column the samples start after the last named column.
+        Dim noOut = Translate("noout.csv", {"Element,Datum,Property,Nominal,Tol -,Tol +,Dev,Check,T1", "P1,A,X,10,9.5,10.5,,,n/a"})
+        Assert.Equal("T1", Assert.Single(noOut).S_SequenceNumber)
+        Assert.Equal("Actual,T1,P1,X,10,99999999,9.5,10.5,10,0,0", Stored().Last)
     End Sub
 
     <Fact>
