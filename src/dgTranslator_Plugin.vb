@@ -55,7 +55,7 @@ Public Class dgTranslator_Plugin
 
         Dim SingleOutputFile As Boolean = defHeader.defSINGLEOUTFILE
 
-        Dim LastPrecision As Integer = -1
+        Dim idx_cur_sample As Integer = -1
 
         '' NEW TRANSLATOR LEVEL VARIABLES  '''''''''''''
         Dim lstMEAS_WITH_IDX As New List(Of meas_with_index)
@@ -280,31 +280,30 @@ Public Class dgTranslator_Plugin
             SortedMeas = lstMEAS_WITH_IDX.ToArray
 
 
-            ' One pass per sample name. LastPrecision is the sample index into SampleArray and
-            ' into each measure's lstOfActuals.
-            For LastPrecision = 0 To lstSampleNames.Count - 1
+            ' One pass per sample name, indexing SampleArray and each measure's lstOfActuals.
+            For idx_cur_sample = 0 To lstSampleNames.Count - 1
 
                 returnVal = 0
 
                 'redim sample array
-                ReDim Preserve SampleArray(LastPrecision)
+                ReDim Preserve SampleArray(idx_cur_sample)
                 'set default
-                SampleArray(LastPrecision) = New Dcs_DataPullSession_ChildInfo
-                SampleArray(LastPrecision).TranslationStartDateTime = Now()
-                SampleArray(LastPrecision).TranslationEndDateTime = Now()
-                SampleArray(LastPrecision).FileFormatValidity = "Invalid"
+                SampleArray(idx_cur_sample) = New Dcs_DataPullSession_ChildInfo
+                SampleArray(idx_cur_sample).TranslationStartDateTime = Now()
+                SampleArray(idx_cur_sample).TranslationEndDateTime = Now()
+                SampleArray(idx_cur_sample).FileFormatValidity = "Invalid"
 
 
                 'initialize with the File SessionID
-                SampleArray(LastPrecision).DPSessionParentID = _Sessionid
+                SampleArray(idx_cur_sample).DPSessionParentID = _Sessionid
 
-                SampleArray(LastPrecision).InitChild(ConnString)
+                SampleArray(idx_cur_sample).InitChild(ConnString)
 
                 'set translator level settings
                 If _HeaderRec.IsNominal = 1 Then
-                    SampleArray(LastPrecision).LoadType = "Nominal"
+                    SampleArray(idx_cur_sample).LoadType = "Nominal"
                 Else
-                    SampleArray(LastPrecision).LoadType = "Actual"
+                    SampleArray(idx_cur_sample).LoadType = "Actual"
                 End If
 
                 ' These values replace the ones taken from _strOrigFileName and are the same
@@ -319,13 +318,13 @@ Public Class dgTranslator_Plugin
                 For ix = 0 To arrMeas.GetUpperBound(0)
                     ' Each measure needs an actual at this sample index. Single-sample files
                     ' have exactly one, and the loop runs once.
-                    arrMeas(ix).actl = lstMEAS_WITH_IDX(ix).lstOfActuals(LastPrecision)
+                    arrMeas(ix).actl = lstMEAS_WITH_IDX(ix).lstOfActuals(idx_cur_sample)
                 Next
 
                 ' Set only after all actuals are assigned, so an exception before this point
                 ' leaves the sample marked Invalid.
-                SampleArray(LastPrecision).FileFormatValidity = "Valid"
-                SampleArray(LastPrecision).FeaturesRead = SortedMeas.GetLength(0)
+                SampleArray(idx_cur_sample).FileFormatValidity = "Valid"
+                SampleArray(idx_cur_sample).FeaturesRead = SortedMeas.GetLength(0)
 
                 If Not skipValidation Then
 
@@ -362,78 +361,78 @@ Public Class dgTranslator_Plugin
                         Next
                     Next
 
-                    SampleArray(LastPrecision).NumNominals = _ValidMeasArray.Length
+                    SampleArray(idx_cur_sample).NumNominals = _ValidMeasArray.Length
                     ' Percentages are relative to the master list, not to the file. For
                     ' example, 34 matches against 40 master entries give 85.
-                    SampleArray(LastPrecision).PercentFeatureMatch = nm / _ValidMeasArray.Length * 100
-                    SampleArray(LastPrecision).PercentInSpecMatch = cntrValidInspec / _ValidMeasArray.Length * 100
-                    SampleArray(LastPrecision).PercentProximityMatch = cntrProximityMatch / _ValidMeasArray.Length * 100
-                    SampleArray(LastPrecision).NumFeatureMatch = nm
-                    SampleArray(LastPrecision).NumProximityMatch = cntrProximityMatch
-                    SampleArray(LastPrecision).NumInSpecMatch = cntrValidInspec
+                    SampleArray(idx_cur_sample).PercentFeatureMatch = nm / _ValidMeasArray.Length * 100
+                    SampleArray(idx_cur_sample).PercentInSpecMatch = cntrValidInspec / _ValidMeasArray.Length * 100
+                    SampleArray(idx_cur_sample).PercentProximityMatch = cntrProximityMatch / _ValidMeasArray.Length * 100
+                    SampleArray(idx_cur_sample).NumFeatureMatch = nm
+                    SampleArray(idx_cur_sample).NumProximityMatch = cntrProximityMatch
+                    SampleArray(idx_cur_sample).NumInSpecMatch = cntrValidInspec
 
 
                     ' The first failing check sets the code: -2 for names, -3 for proximity,
                     ' -4 for spec limits. Any negative code skips the export below.
-                    If SampleArray(LastPrecision).PercentFeatureMatch < DefaultMinPercentValidFeatureMatchSPECLIMIT Then
+                    If SampleArray(idx_cur_sample).PercentFeatureMatch < DefaultMinPercentValidFeatureMatchSPECLIMIT Then
                         returnVal = -2
-                        SampleArray(LastPrecision).ReportSentMessage = " SampleID: [" & parseSampleID & "] - Failed MeasName Validation."
-                    ElseIf SampleArray(LastPrecision).PercentProximityMatch < dfltMinpercentProximityMatch Then
+                        SampleArray(idx_cur_sample).ReportSentMessage = " SampleID: [" & parseSampleID & "] - Failed MeasName Validation."
+                    ElseIf SampleArray(idx_cur_sample).PercentProximityMatch < dfltMinpercentProximityMatch Then
                         returnVal = -3
-                        SampleArray(LastPrecision).ReportSentMessage = " SampleID: [" & parseSampleID & "] - Failed Proximity Validation."
-                    ElseIf SampleArray(LastPrecision).PercentInSpecMatch < dfltMinpercentProximityMatchSPECLIMIT Then
+                        SampleArray(idx_cur_sample).ReportSentMessage = " SampleID: [" & parseSampleID & "] - Failed Proximity Validation."
+                    ElseIf SampleArray(idx_cur_sample).PercentInSpecMatch < dfltMinpercentProximityMatchSPECLIMIT Then
                         returnVal = -4
-                        SampleArray(LastPrecision).ReportSentMessage = " SampleID: [" & parseSampleID & "] - Failed SpecLimit Validation."
+                        SampleArray(idx_cur_sample).ReportSentMessage = " SampleID: [" & parseSampleID & "] - Failed SpecLimit Validation."
                     End If
                 End If
 
 
                 '''''''''''''''''
 
-                SampleArray(LastPrecision).TranslationEndDateTime = Now()
-                SampleArray(LastPrecision).S_DateTime = parseStartDate
+                SampleArray(idx_cur_sample).TranslationEndDateTime = Now()
+                SampleArray(idx_cur_sample).S_DateTime = parseStartDate
                 ' The sample name becomes the sequence number. In single-sample files this is
                 ' the file name without its extension.
-                SampleArray(LastPrecision).S_SequenceNumber = lstSampleNames(LastPrecision)
+                SampleArray(idx_cur_sample).S_SequenceNumber = lstSampleNames(idx_cur_sample)
 
 
                 ' Only a sample that passed validation, or skipped it, is exported.
                 If returnVal > -2 Then
                     returnVal = ExportData(SampleArray, SortedMeas,
-                                           SampleArray(LastPrecision).S_SequenceNumber, SampleArray(LastPrecision).S_DateTime,
+                                           SampleArray(idx_cur_sample).S_SequenceNumber, SampleArray(idx_cur_sample).S_DateTime,
                                            defHeader,
                                            LogFile, OriginalFileName,
                                            ConnString, SingleOutputFile)
 
                     If returnVal <= 0 And defHeader.IsNominal = 0 Then 'excludes Nominals
-                        SampleArray(LastPrecision).ReportSentMessage = " SampleID: [" & parseSampleID & "] -Data not inserted to database. Possible duplicate file."
-                        SampleArray(LastPrecision).Status = returnVal
+                        SampleArray(idx_cur_sample).ReportSentMessage = " SampleID: [" & parseSampleID & "] -Data not inserted to database. Possible duplicate file."
+                        SampleArray(idx_cur_sample).Status = returnVal
                     Else
-                        SampleArray(LastPrecision).Status = 1
+                        SampleArray(idx_cur_sample).Status = 1
                     End If
 
                     'export to db2csv
                     If defHeader.IsNominal = 1 Then
                         ExportData_DB2CSV(SampleArray, SortedMeas,
-                                          SampleArray(LastPrecision).S_SequenceNumber, SampleArray(LastPrecision).S_DateTime,
+                                          SampleArray(idx_cur_sample).S_SequenceNumber, SampleArray(idx_cur_sample).S_DateTime,
                                           defHeader,
                                           LogFile, _strOrigFileName, _strOrigFileName & ".NOM") 'append with string for nominal text status of file
                     End If
                     If defHeader.IsNominal = 0 And _ValidationRule_ID >= 2 Then
                         ExportData_DB2CSV(SampleArray, SortedMeas,
-                                          SampleArray(LastPrecision).S_SequenceNumber, SampleArray(LastPrecision).S_DateTime,
+                                          SampleArray(idx_cur_sample).S_SequenceNumber, SampleArray(idx_cur_sample).S_DateTime,
                                           defHeader,
                                           LogFile, _strOrigFileName, _strOrigFileName & ".ACTL") 'append with string for nominal text status of file
                     End If
 
 
 
-                    SampleArray(LastPrecision).LoadEndDateTime = Now()
-                    SampleArray(LastPrecision).FeaturesLoaded = returnVal
+                    SampleArray(idx_cur_sample).LoadEndDateTime = Now()
+                    SampleArray(idx_cur_sample).FeaturesLoaded = returnVal
 
                     retVal = returnVal
                 Else
-                    SampleArray(LastPrecision).Status = returnVal
+                    SampleArray(idx_cur_sample).Status = returnVal
 
                 End If
 
@@ -449,16 +448,16 @@ Public Class dgTranslator_Plugin
 
         Catch ex As Exception
             ' A failure before the sample loop still reports one sample.
-            If LastPrecision < 0 Then
-                LastPrecision = 0
+            If idx_cur_sample < 0 Then
+                idx_cur_sample = 0
                 ReDim Preserve SampleArray(0)
                 SampleArray(0) = New Dcs_DataPullSession_ChildInfo
             End If
-            SampleArray(LastPrecision).TranslationEndDateTime = Date.Now
-            SampleArray(LastPrecision).LoadEndDateTime = Date.Now
+            SampleArray(idx_cur_sample).TranslationEndDateTime = Date.Now
+            SampleArray(idx_cur_sample).LoadEndDateTime = Date.Now
             ' -9 marks a file that could not be read or translated.
-            SampleArray(LastPrecision).Status = -9
-            SampleArray(LastPrecision).ReportSentMessage = "File could not be read:" & FileName & "| error: " & ex.Message
+            SampleArray(idx_cur_sample).Status = -9
+            SampleArray(idx_cur_sample).ReportSentMessage = "File could not be read:" & FileName & "| error: " & ex.Message
         End Try
 
         retVal = returnVal
