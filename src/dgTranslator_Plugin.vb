@@ -207,7 +207,7 @@ Public Class dgTranslator_Plugin
                 Dim ynom As Double = 0.0
                 Dim znom As Double = 0.0
                 Dim curMeasName As String = ""
-                Dim lastMeasDir As String = ""
+                Dim lastMeasName As String = ""
 
                 ' Sorting by name makes the rows of one element contiguous. The loop below
                 ' relies on that to collect the X, Y and Z nominals of each group.
@@ -215,26 +215,25 @@ Public Class dgTranslator_Plugin
 
                 For Each measure In lstMEAS_WITH_IDX
                     curMeasName = measure.MeasName
-                    ' lastMeasDir holds the previous element name, not a direction.
-                    If lastMeasDir = "" Then
-                        lastMeasDir = curMeasName
+                    If lastMeasName = "" Then
+                        lastMeasName = curMeasName
                     Else
                         'check if new measNAME
 
-                        If Not curMeasName = lastMeasDir Then
-                            Dim firstCnt As Integer = -1
+                        If Not curMeasName = lastMeasName Then
+                            Dim groupFound As Integer = -1
                             'retag the last measure 
                             'retag XYZ to measure
                             For Each measure_last In lstMEAS_WITH_IDX
-                                If measure_last.MeasName = lastMeasDir Then
-                                    firstCnt = 1 'turn on for the retag of next items(XYZ) only!
+                                If measure_last.MeasName = lastMeasName Then
+                                    groupFound = 1 'turn on for the retag of next items(XYZ) only!
 
                                     measure_last.xnom = xnom
                                     measure_last.ynom = ynom
                                     measure_last.znom = znom
                                 End If
 
-                                If measure_last.MeasName <> lastMeasDir And firstCnt = 1 Then Exit For
+                                If measure_last.MeasName <> lastMeasName And groupFound = 1 Then Exit For
 
                             Next
 
@@ -243,7 +242,7 @@ Public Class dgTranslator_Plugin
                             xnom = 0.0
                             ynom = 0.0
                             znom = 0.0
-                            lastMeasDir = curMeasName
+                            lastMeasName = curMeasName
                         End If
                     End If
 
