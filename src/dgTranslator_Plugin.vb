@@ -35,10 +35,10 @@ Public Class dgTranslator_Plugin
         Dim returnVal As Long
         Dim retVal As Object = -1
 
-        Dim DefaultMinPercentValidFeatureMatch = 30.0
-        Dim dfltMinpercentProximityMatch = 80.0
-        Dim DefaultMinPercentValidFeatureMatchSPECLIMIT = 80.0
-        Dim dfltMinpercentProximityMatchSPECLIMIT As Double = 0.0
+        Dim DefaultMaxProximityDistance = 30.0
+        Dim DefaultMinPercentProximityMatch = 80.0
+        Dim DefaultMinPercentFeatureMatch = 80.0
+        Dim DefaultMinPercentInSpecMatch As Double = 0.0
         Dim skipValidation As Boolean = False
 
         ' Validation is skipped for nominal loads and when there is no master list to compare
@@ -49,7 +49,7 @@ Public Class dgTranslator_Plugin
 
 
         'variables necessary to validity verification
-        Dim nm As Integer = 0
+        Dim cntrFeatureMatch As Integer = 0
         Dim cntrProximityMatch As Integer = 0
         Dim cntrValidInspec As Integer = 0
 
@@ -328,7 +328,7 @@ Public Class dgTranslator_Plugin
                 If Not skipValidation Then
 
                     'initialize
-                    nm = 0
+                    cntrFeatureMatch = 0
                     cntrProximityMatch = 0
                     cntrValidInspec = 0
 
@@ -342,11 +342,10 @@ Public Class dgTranslator_Plugin
                             'CONSIDER DIRECTION(XYZ)
                             If SortedMeas(i).MeasName & "_" & SortedMeas(i).MeasDir = _ValidMeasArray(k).MeasName & "_" & _ValidMeasArray(k).MeasDir Then
                                 SortedMeas(i).valid_featmatch = 1
-                                nm += 1
-                                ' The 30.0 held in DefaultMinPercentValidFeatureMatch is used
-                                ' here as an absolute distance between the actual and the
-                                ' master nominal, not as a percentage.
-                                If Math.Abs(SortedMeas(i).actl - _ValidMeasArray(k).nom) < DefaultMinPercentValidFeatureMatch Then
+                                cntrFeatureMatch += 1
+                                ' An absolute distance between the actual and the master
+                                ' nominal, not a percentage.
+                                If Math.Abs(SortedMeas(i).actl - _ValidMeasArray(k).nom) < DefaultMaxProximityDistance Then
                                     SortedMeas(i).valid_proximity = 1
                                     cntrProximityMatch += 1
                                 End If
@@ -363,23 +362,23 @@ Public Class dgTranslator_Plugin
                     SampleArray(idx_cur_sample).NumNominals = _ValidMeasArray.Length
                     ' Percentages are relative to the master list, not to the file. For
                     ' example, 34 matches against 40 master entries give 85.
-                    SampleArray(idx_cur_sample).PercentFeatureMatch = nm / _ValidMeasArray.Length * 100
+                    SampleArray(idx_cur_sample).PercentFeatureMatch = cntrFeatureMatch / _ValidMeasArray.Length * 100
                     SampleArray(idx_cur_sample).PercentInSpecMatch = cntrValidInspec / _ValidMeasArray.Length * 100
                     SampleArray(idx_cur_sample).PercentProximityMatch = cntrProximityMatch / _ValidMeasArray.Length * 100
-                    SampleArray(idx_cur_sample).NumFeatureMatch = nm
+                    SampleArray(idx_cur_sample).NumFeatureMatch = cntrFeatureMatch
                     SampleArray(idx_cur_sample).NumProximityMatch = cntrProximityMatch
                     SampleArray(idx_cur_sample).NumInSpecMatch = cntrValidInspec
 
 
                     ' The first failing check sets the code: -2 for names, -3 for proximity,
                     ' -4 for spec limits. Any negative code skips the export below.
-                    If SampleArray(idx_cur_sample).PercentFeatureMatch < DefaultMinPercentValidFeatureMatchSPECLIMIT Then
+                    If SampleArray(idx_cur_sample).PercentFeatureMatch < DefaultMinPercentFeatureMatch Then
                         returnVal = -2
                         SampleArray(idx_cur_sample).ReportSentMessage = " SampleID: [" & parseSampleID & "] - Failed MeasName Validation."
-                    ElseIf SampleArray(idx_cur_sample).PercentProximityMatch < dfltMinpercentProximityMatch Then
+                    ElseIf SampleArray(idx_cur_sample).PercentProximityMatch < DefaultMinPercentProximityMatch Then
                         returnVal = -3
                         SampleArray(idx_cur_sample).ReportSentMessage = " SampleID: [" & parseSampleID & "] - Failed Proximity Validation."
-                    ElseIf SampleArray(idx_cur_sample).PercentInSpecMatch < dfltMinpercentProximityMatchSPECLIMIT Then
+                    ElseIf SampleArray(idx_cur_sample).PercentInSpecMatch < DefaultMinPercentInSpecMatch Then
                         returnVal = -4
                         SampleArray(idx_cur_sample).ReportSentMessage = " SampleID: [" & parseSampleID & "] - Failed SpecLimit Validation."
                     End If
