@@ -96,7 +96,7 @@ Public Class dgTranslator_Plugin
                     Try
 
                         strLine = sr.ReadLine.Replace("'", "")
-                        Dim strArr As String() = (strLine).Split(",")
+                        Dim strArr As String() = strLine.Split(",")
 
                         'intercept headers ONLY
                         If cntr = 0 Then
